@@ -1,0 +1,86 @@
+Imports System.Windows.Forms.Form
+
+Module Module1
+
+
+    Private RegKey As Microsoft.Win32.RegistryKey
+    Public enablemsr As Integer
+    Public ser2kybd As Integer
+
+    Sub Main()
+
+        Dim m As New System.Windows.Forms.Form
+
+        m.Height = 0
+        m.Width = 0
+
+        m.Show()
+        m.Hide()
+
+        Try
+
+            RegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\NORVORA\MSR")
+
+            ' GetValue returns Nothing for a missing value, which converts to 0. A missing key
+            ' leaves RegKey as Nothing, and the outer Catch handles that.
+            enablemsr = RegKey.GetValue("enable_msr")
+
+            ser2kybd = RegKey.GetValue("ser2kybd")
+
+            RegKey.Close()
+            
+            ' Any value other than 1 turns the reader off and ends without running the form.
+            If enablemsr = 1 Then
+                Diagnostics.Process.Start("\windows\msr_on.exe", "")
+            Else
+                Diagnostics.Process.Start("\windows\msr_off.exe", "")
+
+                Exit Sub
+            End If
+
+
+            ' Process.Start does not wait, so msr_on gets 500 ms before the port opens.
+            Threading.Thread.Sleep(500)
+
+
+            If ser2kybd = 1 Then
+                With Ser2Kyb.Form1.SerialPort1
+                    .PortName = "com3"
+                    .BaudRate = 19200
+                    .DataBits = 8
+                    .StopBits = System.IO.Ports.StopBits.One
+                    .Parity = System.IO.Ports.Parity.None
+
+                    Try
+                        Ser2Kyb.Form1.SerialPort1.Open()
+
+                    Catch ex As Exception
+                        ' If the port fails to open, Main returns, the form never runs and nothing
+                        ' is typed.
+                        Exit Sub
+                    End Try
+
+
+                End With
+            End If
+
+            
+
+
+        Catch exp As Exception
+            MsgBox(exp.ToString)
+
+            Diagnostics.Process.Start("\windows\msr_off.exe", "")
+
+            Exit Sub
+
+        End Try
+
+        Ser2Kyb.Form1.Height = 0
+        Ser2Kyb.Form1.Width = 0
+        Application.Run(Ser2Kyb.Form1)
+
+
+    End Sub
+
+End Module
