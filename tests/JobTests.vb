@@ -58,6 +58,15 @@ Public Class JobTests
         Return True
     End Function
 
+    Private Function WindowShown(title As String) As Boolean
+        Return WaitFor(Function() Shell("xdotool search --name '^" & title & "$'") <> "")
+    End Function
+
+    ' msr_off.exe has run when the socat pair that msr_on.exe started is gone.
+    Private Function MsrOffRan() As Boolean
+        Return WaitFor(Function() Not File.Exists(Path.Combine(folder, "msr.pid")))
+    End Function
+
     ' The copies of the program running in this test's folder.
     Private Function Copies() As String
         Return Shell("for p in $(pgrep -f ser2ky[b].exe); do [ $(readlink /proc/$p/cwd) = $PWD ] && echo $p; done")
@@ -69,7 +78,7 @@ Public Class JobTests
 
     ' Waits for the program's form, focuses the test's TextBox and swipes the card.
     Private Function Swipe(card As String) As String
-        Assert.True(WaitFor(Function() Shell("xdotool search --name ^Form1$") <> ""))
+        Assert.True(WindowShown("Form1"))
         target.Invoke(Sub() target.Clear())
         Shell("xdotool search --name '^Focused TextBox$' windowfocus")
         Shell("printf %s '" & card & "' > msr")
@@ -86,7 +95,7 @@ Public Class JobTests
     <Fact>
     Public Sub WakeStartsANewCopyThatTypesAndEndsTheFirst()
         Dim first = Start(1, 1)
-        Assert.True(WaitFor(Function() Shell("xdotool search --name ^Form1$") <> ""))
+        Assert.True(WindowShown("Form1"))
         Shell("kill -STOP " & first.Id & "; kill -CONT " & first.Id)
         Assert.True(first.WaitForExit(30000))
         Assert.True(WaitFor(Function() Copies() <> ""))
@@ -97,17 +106,17 @@ Public Class JobTests
     Public Sub ReaderOffEndsWithNoFormAfterMsrOff()
         Shell("/windows/msr_on.exe")
         Assert.True(Start(0, 1).WaitForExit(30000))
-        Assert.True(WaitFor(Function() Not File.Exists(Path.Combine(folder, "msr.pid"))))
+        Assert.True(MsrOffRan())
     End Sub
 
     <Fact>
     Public Sub MissingKeyShowsTheErrorThenRunsMsrOffAndEnds()
         Shell("/windows/msr_on.exe")
         Dim program = Start()
-        Assert.True(WaitFor(Function() Shell("xdotool search --name ^Ser2Kyb$") <> ""))
+        Assert.True(WindowShown("Ser2Kyb"))
         Shell("xdotool search --name ^Ser2Kyb$ windowfocus key Return")
         Assert.True(program.WaitForExit(30000))
-        Assert.True(WaitFor(Function() Not File.Exists(Path.Combine(folder, "msr.pid"))))
+        Assert.True(MsrOffRan())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
