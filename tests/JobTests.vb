@@ -114,8 +114,11 @@ Public Class JobTests
         Shell("/windows/msr_on.exe")
         Dim program = Start()
         Assert.True(WindowShown("Ser2Kyb"))
-        Shell("xdotool search --name ^Ser2Kyb$ windowfocus key Return")
-        Assert.True(program.WaitForExit(30000))
+        ' The box may be found before it takes keys, so Return is pressed until the program ends.
+        Assert.True(WaitFor(Function()
+                                Shell("xdotool search --name ^Ser2Kyb$ windowfocus key Return")
+                                Return program.HasExited
+                            End Function))
         Assert.True(MsrOffRan())
     End Sub
 
