@@ -55,9 +55,9 @@ Module Module1
                         Ser2Kyb.Form1.SerialPort1.Open()
 
                     Catch ex As Exception
-                        ' If the port fails to open, Main returns, the form never runs and nothing
-                        ' is typed.
-                        Exit Sub
+                        ' If the port fails to open, the outer Catch shows the error, turns the
+                        ' reader off and ends.
+                        Throw
                     End Try
 
 

@@ -112,7 +112,17 @@ Public Class JobTests
     <Fact>
     Public Sub MissingKeyShowsTheErrorThenRunsMsrOffAndEnds()
         Shell("/windows/msr_on.exe")
-        Dim program = Start()
+        ShowsTheErrorThenRunsMsrOffAndEnds(Start())
+    End Sub
+
+    <Fact>
+    Public Sub PortThatFailsToOpenShowsTheErrorThenRunsMsrOffAndEnds()
+        ' A folder named com3 keeps msr_on.exe from making the port.
+        Directory.CreateDirectory(Path.Combine(folder, "com3", "x"))
+        ShowsTheErrorThenRunsMsrOffAndEnds(Start(1, 1))
+    End Sub
+
+    Private Sub ShowsTheErrorThenRunsMsrOffAndEnds(program As Process)
         Assert.True(WindowShown("Ser2Kyb"))
         ' The box may be found before it takes keys, so Return is pressed until the program ends.
         Assert.True(WaitFor(Function()
