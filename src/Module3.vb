@@ -13,7 +13,7 @@ Module Module3
 
     Private Declare Function SetWindowPos Lib "coredll.dll" Alias "SetWindowPos" (ByVal hWnd As IntPtr, ByVal hWndInsertAfter As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As Integer) As Boolean
 
-    Declare Sub SetWindowLong Lib "coredll.dll" Alias "SetWindowLong" (ByVal hWnd As IntPtr, ByVal GetWindowLongParam As Integer, ByVal nValue As Integer)
+    Declare Sub SetWindowLong Lib "coredll.dll" Alias "SetWindowLong" (ByVal hWnd As IntPtr, ByVal nItem As Integer, ByVal nValue As Integer)
 
     Declare Function GetWindowLong Lib "coredll.dll" Alias "GetWindowLong" (ByVal hWnd As IntPtr, ByVal nItem As Integer) As Integer
 
@@ -33,19 +33,19 @@ Module Module3
         ' released straight away.
         Ser2Kyb.Form1.Capture = True
 
-        Dim CW As IntPtr = GetCapture()
+        Dim hWnd As IntPtr = GetCapture()
 
         Ser2Kyb.Form1.Capture = False
 
 
         ' -20 selects the extended style. The existing bits are kept and only the no-animation bit
         ' is added.
-        cExStyle = GetWindowLong(CW, EXSTYLE)
+        cExStyle = GetWindowLong(hWnd, EXSTYLE)
 
         cExStyle = cExStyle Or WS_EX_NOANIMATION
 
 
-        SetWindowLong(CW, EXSTYLE, cExStyle)
+        SetWindowLong(hWnd, EXSTYLE, cExStyle)
 
 
     End Sub
