@@ -9,13 +9,13 @@ Module Module1
 
     Sub Main()
 
-        Dim m As New System.Windows.Forms.Form
+        Dim hiddenForm As New System.Windows.Forms.Form
 
-        m.Height = 0
-        m.Width = 0
+        hiddenForm.Height = 0
+        hiddenForm.Width = 0
 
-        m.Show()
-        m.Hide()
+        hiddenForm.Show()
+        hiddenForm.Hide()
 
         Try
 
