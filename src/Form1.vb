@@ -59,23 +59,23 @@ Public Class Form1
 
         Dim i As Integer
 
-        Dim temp As String
+        Dim character As String
 
         For i = 1 To data.Length
-            temp = Mid(data, i, 1)
+            character = Mid(data, i, 1)
 
             ' In SendKeys syntax "^" is the Ctrl prefix, so it is typed as a shifted key instead.
-            If temp = "^" Then
+            If character = "^" Then
                 SendKeyShift(54)
-            ElseIf temp = "=" Then
+            ElseIf character = "=" Then
                 SendKey(187)
-            ElseIf temp = ";" Then
+            ElseIf character = ";" Then
                 SendKey(186)
-            ElseIf temp = "+" Or temp = "%" Or temp = "~" Or temp = "(" Or temp = ")" Or temp = "{" Or temp = "}" Or temp = "[" Or temp = "]" Then
+            ElseIf character = "+" Or character = "%" Or character = "~" Or character = "(" Or character = ")" Or character = "{" Or character = "}" Or character = "[" Or character = "]" Then
 
-                OpenNETCF.Windows.Forms.SendKeys.Send("{" & Mid(data, i, 1) & "}")
+                OpenNETCF.Windows.Forms.SendKeys.Send("{" & character & "}")
             Else
-                OpenNETCF.Windows.Forms.SendKeys.Send(Mid(data, i, 1))
+                OpenNETCF.Windows.Forms.SendKeys.Send(character)
 
             End If
 
