@@ -66,11 +66,11 @@ Public Class Form1
 
             ' In SendKeys syntax "^" is the Ctrl prefix, so it is typed as a shifted key instead.
             If character = "^" Then
-                SendKeyShift(54)
+                SendKeyShift(Keys.D6)
             ElseIf character = "=" Then
-                SendKey(187)
+                SendKey(Keys.Oemplus)
             ElseIf character = ";" Then
-                SendKey(186)
+                SendKey(Keys.OemSemicolon)
             ElseIf character = "+" Or character = "%" Or character = "~" Or character = "(" Or character = ")" Or character = "{" Or character = "}" Or character = "[" Or character = "]" Then
 
                 OpenNETCF.Windows.Forms.SendKeys.Send("{" & character & "}")
