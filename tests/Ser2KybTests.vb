@@ -5,7 +5,7 @@ Imports Xunit
 
 ' Each test runs the installed program as the README's start command does, in a folder of its own
 ' that holds its registry and the reader's socat pair, and ends every copy of it started there.
-Public Class JobTests
+Public Class Ser2KybTests
     Implements IDisposable
 
     Private Shared ReadOnly target As TextBox = ShowTarget()
