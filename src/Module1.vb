@@ -51,14 +51,9 @@ Module Module1
                     .StopBits = System.IO.Ports.StopBits.One
                     .Parity = System.IO.Ports.Parity.None
 
-                    Try
-                        Ser2Kyb.Form1.SerialPort1.Open()
-
-                    Catch ex As Exception
-                        ' If the port fails to open, the outer Catch shows the error, turns the
-                        ' reader off and ends.
-                        Throw
-                    End Try
+                    ' If the port fails to open, the Catch below shows the error, turns the reader
+                    ' off and ends.
+                    Ser2Kyb.Form1.SerialPort1.Open()
 
 
                 End With
